@@ -1,0 +1,6 @@
+''' <summary>
+''' The About window (Help > About).
+''' </summary>
+Public Class about
+
+End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' The FAQ window (Help > FAQ).
+''' </summary>
+Public Class dialog2
+
+End Class
