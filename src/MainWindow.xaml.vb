@@ -859,7 +859,14 @@ errhandler:
     End Sub
 
     Private Sub playgifs_Click(ByVal sender As System.Object, ByVal e As Telerik.Windows.RadRoutedEventArgs)
-
+        If playgifs.IsChecked = True Then
+            My.Settings.autoplay = True
+            autoplay = True
+        Else
+            My.Settings.autoplay = False
+            autoplay = False
+        End If
+        My.Settings.Save()
     End Sub
 
     Private Sub condel_Click(ByVal sender As System.Object, ByVal e As Telerik.Windows.RadRoutedEventArgs)
