@@ -292,11 +292,11 @@ errhandler:
         Dim srcstream As New System.IO.FileStream(currentfile, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         Using srcstream
             bitmap1.BeginInit()
+            bitmap1.CacheOption = BitmapCacheOption.OnLoad
             Using br As BinaryReader = New BinaryReader(srcstream)
                 bitmap1.StreamSource = New MemoryStream(br.ReadBytes(srcstream.Length))
             End Using
             bitmap1.EndInit()
-            bitmap1.CacheOption = BitmapCacheOption.OnLoad
             img.Source = bitmap1
 
             'Save as actually a jpeg (.jpg) (NOT BY DEFAULT) 
@@ -463,6 +463,9 @@ errhandler:
             Directory.CreateDirectory(Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName) & "\images")
         End If
 
+        'Page files are kept beside the program, as the image cache is
+        Directory.SetCurrentDirectory(Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName))
+
         'Check if main XML exists. If not, create page
         If File.Exists("main.xml") = False Then
             Dim settings As New XmlWriterSettings
@@ -562,6 +565,10 @@ errhandler:
         newdlg.Title = "Add New Page"
 
         If newdlg.ShowDialog() = True Then
+            If File.Exists(newdlg.ResponseText) Then
+                MessageBox.Show(newdlg.ResponseText & " already belongs to a page!", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                Exit Sub
+            End If
             Dim settings As New XmlWriterSettings
             settings.Indent = True
             Dim xmlSavedNoteDocument As XmlDocument = New XmlDocument
@@ -907,6 +914,10 @@ errhandler:
         If newdlg.ShowDialog() = True Then
             Dim filenamesource As String = Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName).ToString & "\" & cpage
             Dim filenamedest As String = Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName).ToString & "\" & newdlg.ResponseText
+            If Not (filenamesource = filenamedest) And File.Exists(filenamedest) Then
+                MessageBox.Show(newdlg.ResponseText & " already belongs to a page!", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                Exit Sub
+            End If
 
             'Copy the XML file to the new page
             If File.Exists(Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName) & "\" & cpage) Then
@@ -1089,7 +1100,7 @@ errhandler:
 
     ' Import Page 
     Private Sub importpage_Click(ByVal sender As System.Object, ByVal e As Telerik.Windows.RadRoutedEventArgs)
-        On Error Resume Next
+        On Error GoTo errhandler
         Dim currmenu As RadMenuItem
         Dim dlg As New Microsoft.Win32.OpenFileDialog()
 
@@ -1192,6 +1203,11 @@ errhandler:
             End Using
 
         End If
+        Exit Sub
+
+errhandler:
+        MessageBox.Show(Err.Description, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        Status1.Content = "Import Page Failed."
 
     End Sub
 
@@ -1237,9 +1253,15 @@ errhandler:
 
                 Next
 
+                Err.Clear()
                 zip1.Save(dlg.FileName)
 
-                Status1.Content = currentTitle & " exported to " & dlg.FileName
+                If Err.Number = 0 Then
+                    Status1.Content = currentTitle & " exported to " & dlg.FileName
+                Else
+                    MessageBox.Show(Err.Description, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                    Status1.Content = "Export Page Failed."
+                End If
 
             End Using
 

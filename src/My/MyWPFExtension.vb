@@ -160,8 +160,8 @@ Namespace My
             End Property
 
             ''' <summary>
-            ''' Returns the instance unchanged when one exists; otherwise records its type for this
-            ''' thread and constructs a new window.
+            ''' Returns the instance unchanged when one exists; otherwise marks its type for this
+            ''' thread while it constructs a new window.
             ''' </summary>
             <Global.System.Diagnostics.DebuggerHidden()> _
             Private Shared Function Create__Instance__(Of T As {New, Window})(ByVal instance As T) As T
@@ -178,8 +178,12 @@ Namespace My
                         s_WindowBeingCreated = New Global.System.Collections.Hashtable()
                     End If
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    ' The New constraint on T is what allows this parameterless construction.
-                    Return New T()
+                    Try
+                        ' The New constraint on T is what allows this parameterless construction.
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
