@@ -728,17 +728,17 @@ errhandler:
         On Error Resume Next
 
         'Base Objects needed to create the main image display controls
-        Dim myobj As Object
-        Dim myobj2 As Object
-        Dim myobj3 As Object
+        Dim child As Object
+        Dim pagenode As Object
+        Dim imageindex As Object
         Dim thisstackpanel As StackPanel
 
         GC.Collect()
 
         'Clear existing children from Wrappanel
         For Each thisstackpanel In mainPanel.Children
-            For Each myobj In thisstackpanel.Children
-                myobj = Nothing
+            For Each child In thisstackpanel.Children
+                child = Nothing
             Next
         Next
 
@@ -754,13 +754,13 @@ errhandler:
         m_xmld.Load(currentPage)
         m_nodelist = m_xmld.SelectNodes("/Page")
 
-        For Each myobj2 In m_nodelist
+        For Each pagenode In m_nodelist
 
-            Dim currName As String = myobj2.Attributes.GetNamedItem("Name").Value
+            Dim currName As String = pagenode.Attributes.GetNamedItem("Name").Value
 
-            curr_node = myobj2
-            For myobj3 = 0 To myobj2.ChildNodes.Count - 1
-                currentimage = myobj2.ChildNodes.Item(myobj3).Attributes.GetNamedItem("File").Value.ToString
+            curr_node = pagenode
+            For imageindex = 0 To pagenode.ChildNodes.Count - 1
+                currentimage = pagenode.ChildNodes.Item(imageindex).Attributes.GetNamedItem("File").Value.ToString
 
                 Dim stackpan As StackPanel = New StackPanel
                 Dim img As Image = New Image
@@ -779,7 +779,7 @@ errhandler:
                 'Handler to display the image in another window
                 AddHandler img.MouseLeftButtonUp, AddressOf image_MouseLeftButtonUp
 
-                txtbox.Text = myobj2.ChildNodes.Item(myobj3).InnerText
+                txtbox.Text = pagenode.ChildNodes.Item(imageindex).InnerText
                 txtbox.Margin = New Thickness(5)
                 txtbox.Height = 25
                 txtbox.IsReadOnly = True
@@ -789,13 +789,13 @@ errhandler:
                 bt1.Content = "Copy URL"
                 bt1.Height = 30
                 bt1.Margin = New Thickness(5)
-                bt1.Tag = myobj2.ChildNodes.Item(myobj3).InnerText
+                bt1.Tag = pagenode.ChildNodes.Item(imageindex).InnerText
                 AddHandler bt1.Click, AddressOf Butt1_Click
 
                 bt2.Content = "Delete"
                 bt2.Height = 30
                 bt2.Margin = New Thickness(5)
-                bt2.Tag = myobj3
+                bt2.Tag = imageindex
                 AddHandler bt2.Click, AddressOf Butt2_Click
 
                 'Load the images from the local image cache
