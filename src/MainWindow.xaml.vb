@@ -118,7 +118,6 @@ Public Class MainWindow
     'Button 2 - Delete Image
     Private Sub Butt2_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim button2 As Button = sender
-        Dim temp As String
         Dim found As Boolean = False
 
         'Check if the Confirm box is checked. Do not confirm is user has unchecked the menu
@@ -151,9 +150,6 @@ Public Class MainWindow
 
                 'Find which item was clicked from the collection
                 itemnumber = mainPanel.Children.IndexOf(button2.Parent)
-
-                img = New Image
-                stackpan = New StackPanel
 
                 stackpan = DirectCast(button2.Parent, StackPanel)
                 img = DirectCast(stackpan.Children(0), Image)
@@ -233,7 +229,7 @@ errhandler:
 
     'Once image is finished downloading, create new stackpanel and button controls, then plug them into the wrappanel
     Private Sub imagecompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
-        Dim cln As WebClient = New WebClient
+        Dim cln As WebClient
         Dim copybutton As Button
         Dim delbutton As Button
         Dim img As Image
@@ -543,8 +539,7 @@ errhandler:
     End Sub
 
     Private Sub RadMenuItem_Click(ByVal sender As Object, ByVal e As Telerik.Windows.RadRoutedEventArgs)
-        Dim clickedmenu As New RadMenuItem
-        clickedmenu = DirectCast(sender, RadMenuItem)
+        Dim clickedmenu As RadMenuItem = DirectCast(sender, RadMenuItem)
 
         currentPage = clickedmenu.Tag.ToString
         currentTitle = clickedmenu.Header.ToString
@@ -687,8 +682,6 @@ errhandler:
 
                 For i As Integer = 0 To node.ChildNodes.Count - 1
                     If node.ChildNodes.Item(i).Attributes.GetNamedItem("Name").Value.ToString() = currentTitle Then
-                        Dim val As String = node.ChildNodes.Item(i).InnerText
-
                         If node.ChildNodes.Item(i).InnerText = currentPage Then
                             node.ChildNodes.Item(i).ParentNode.RemoveChild(node.ChildNodes.Item(i))
                             Exit For
@@ -982,8 +975,7 @@ errhandler:
             For Each p1 As StackPanel In mainPanel.Children
                 For Each p2 In p1.Children
                     If p2.GetType.ToString = "System.Windows.Controls.Image" Then
-                        Dim thisimage As New Image
-                        thisimage = CType(p2, Image)
+                        Dim thisimage As Image = CType(p2, Image)
                         thisimage.Stretch = Stretch.Uniform
                     End If
                 Next
@@ -995,8 +987,7 @@ errhandler:
             For Each p1 As StackPanel In mainPanel.Children
                 For Each p2 In p1.Children
                     If p2.GetType.ToString = "System.Windows.Controls.Image" Then
-                        Dim thisimage As New Image
-                        thisimage = CType(p2, Image)
+                        Dim thisimage As Image = CType(p2, Image)
                         thisimage.Stretch = Stretch.Fill
                     End If
                 Next
@@ -1021,8 +1012,7 @@ errhandler:
             p1.Width = imageheight
             For Each p2 In p1.Children
                 If p2.GetType.ToString = "System.Windows.Controls.Image" Then
-                    Dim thisimage As New Image
-                    thisimage = CType(p2, Image)
+                    Dim thisimage As Image = CType(p2, Image)
                     thisimage.Height = imageheight
                     thisimage.Width = imageheight
                 End If
@@ -1048,8 +1038,7 @@ errhandler:
             p1.Width = imageheight
             For Each p2 In p1.Children
                 If p2.GetType.ToString = "System.Windows.Controls.Image" Then
-                    Dim thisimage As New Image
-                    thisimage = CType(p2, Image)
+                    Dim thisimage As Image = CType(p2, Image)
                     thisimage.Height = imageheight
                     thisimage.Width = imageheight
                 End If
@@ -1075,8 +1064,7 @@ errhandler:
             p1.Width = imageheight
             For Each p2 In p1.Children
                 If p2.GetType.ToString = "System.Windows.Controls.Image" Then
-                    Dim thisimage As New Image
-                    thisimage = CType(p2, Image)
+                    Dim thisimage As Image = CType(p2, Image)
                     thisimage.Height = imageheight
                     thisimage.Width = imageheight
                 End If
@@ -1109,11 +1097,6 @@ errhandler:
             'Process open file dialog box results
             'Do the actual unzipping.
             Dim outputbody As String = ""
-            Dim zip As New Ionic.Zip.ZipFile
-
-            Dim strPath As String = "C1P3SML.zip"
-            Dim strDirectory As String = "Extracted Files"
-
             Dim readfile As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(dlg.FileName)
             Dim curxml As String
             Using readfile
@@ -1297,9 +1280,8 @@ errhandler:
     End Sub
 
     Private Sub textall_MouseDoubleClick(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
-        Dim textbu As New TextBox
-        textbu = CType(sender, TextBox)
-        textbu.SelectAll()
+        Dim txtbox As TextBox = CType(sender, TextBox)
+        txtbox.SelectAll()
     End Sub
 
 
