@@ -597,12 +597,12 @@ errhandler:
             Status1.Content = newdlg.ResponseText & " has been saved."
 
             'Add new menu to screen
-            Dim novmenu1 As New RadMenuItem
-            novmenu1.Header = newdlg.ResponseText2
-            novmenu1.Tag = newdlg.ResponseText
-            novmenu1.IsCheckable = True
-            AddHandler novmenu1.Click, AddressOf RadMenuItem_Click
-            pagemenu.Items.Add(novmenu1)
+            Dim newmenu As New RadMenuItem
+            newmenu.Header = newdlg.ResponseText2
+            newmenu.Tag = newdlg.ResponseText
+            newmenu.IsCheckable = True
+            AddHandler newmenu.Click, AddressOf RadMenuItem_Click
+            pagemenu.Items.Add(newmenu)
 
             currentTitle = newdlg.ResponseText2
             currentPage = newdlg.ResponseText
@@ -1264,8 +1264,8 @@ errhandler:
     End Sub
 
     Private Sub about1_Click(ByVal sender As System.Object, ByVal e As Telerik.Windows.RadRoutedEventArgs)
-        Dim dailog1 As New about
-        dailog1.Show()
+        Dim newabout As New about
+        newabout.Show()
 
     End Sub
 
