@@ -329,11 +329,11 @@ errhandler:
         End If
 
         'Add to datbase
-        Dim xmlSavedNoteDocument As XmlDocument = New XmlDocument
-        xmlSavedNoteDocument.XmlResolver = Nothing
-        xmlSavedNoteDocument.Load(currentPage)
+        Dim xmlPageDocument As XmlDocument = New XmlDocument
+        xmlPageDocument.XmlResolver = Nothing
+        xmlPageDocument.Load(currentPage)
 
-        Dim writer As XmlWriter = xmlSavedNoteDocument.SelectSingleNode("/Page").CreateNavigator().AppendChild()
+        Dim writer As XmlWriter = xmlPageDocument.SelectSingleNode("/Page").CreateNavigator().AppendChild()
         writer.WriteStartElement("URL")
         writer.WriteAttributeString("File", currentimage)
         writer.WriteString(textURL.Text)
@@ -342,7 +342,7 @@ errhandler:
         writer.Close()
         writer = Nothing
 
-        xmlSavedNoteDocument.Save(currentPage)
+        xmlPageDocument.Save(currentPage)
 
         cln.Dispose()
         Status1.Content = "Image added to page."
@@ -566,9 +566,9 @@ errhandler:
             End If
             Dim settings As New XmlWriterSettings
             settings.Indent = True
-            Dim xmlSavedNoteDocument As XmlDocument = New XmlDocument
-            xmlSavedNoteDocument.Load("pages.xml")
-            Dim writer As XmlWriter = xmlSavedNoteDocument.SelectSingleNode("/Pages").CreateNavigator().AppendChild()
+            Dim xmlPagesDocument As XmlDocument = New XmlDocument
+            xmlPagesDocument.Load("pages.xml")
+            Dim writer As XmlWriter = xmlPagesDocument.SelectSingleNode("/Pages").CreateNavigator().AppendChild()
 
             writer.WriteStartElement("Page")
             writer.WriteAttributeString("Name", newdlg.ResponseText2)
@@ -580,7 +580,7 @@ errhandler:
             writer = Nothing
 
 
-            xmlSavedNoteDocument.Save("pages.xml")
+            xmlPagesDocument.Save("pages.xml")
 
             'Create new XML with added node to store images
             Dim writer2 As XmlWriter = XmlWriter.Create(newdlg.ResponseText, settings)
@@ -1096,7 +1096,7 @@ errhandler:
         If dlg.ShowDialog() = True Then
             'Process open file dialog box results
             'Do the actual unzipping.
-            Dim outputbody As String = ""
+            Dim curtitle As String = ""
             Dim readfile As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(dlg.FileName)
             Dim curxml As String
             Using readfile
@@ -1112,7 +1112,7 @@ errhandler:
                             dialog.Title = "Please Choose a Unique Filename"
                             If dialog.ShowDialog() = True Then
                                 curxml = dialog.ResponseText
-                                outputbody = dialog.ResponseText2
+                                curtitle = dialog.ResponseText2
                             Else
                                 Status1.Content = "Import Page Cancelled."
                                 Exit Sub
@@ -1134,8 +1134,8 @@ errhandler:
                         m_nodelist = m_xmld.SelectNodes("/Page")
 
                         For Each node As Object In m_nodelist
-                            If outputbody = "" Then
-                                outputbody = node.Attributes.GetNamedItem("Name").Value
+                            If curtitle = "" Then
+                                curtitle = node.Attributes.GetNamedItem("Name").Value
                             End If
                         Next
                     Else
@@ -1147,27 +1147,27 @@ errhandler:
                 Next
 
                 'Add the Pages XML file
-                Dim xmlNoteDoc As XmlDocument = New XmlDocument
-                xmlNoteDoc.Load("pages.xml")
-                Dim writer As XmlWriter = xmlNoteDoc.SelectSingleNode("/Pages").CreateNavigator().AppendChild()
+                Dim xmlPagesDocument As XmlDocument = New XmlDocument
+                xmlPagesDocument.Load("pages.xml")
+                Dim writer As XmlWriter = xmlPagesDocument.SelectSingleNode("/Pages").CreateNavigator().AppendChild()
 
                 writer.WriteStartElement("Page")
-                writer.WriteAttributeString("Name", outputbody)
+                writer.WriteAttributeString("Name", curtitle)
                 writer.WriteString(curxml)
                 writer.WriteEndElement()
 
                 writer.Close()
                 writer = Nothing
-                xmlNoteDoc.Save("pages.xml")
+                xmlPagesDocument.Save("pages.xml")
 
                 Dim newmenu As New RadMenuItem
-                newmenu.Header = outputbody
+                newmenu.Header = curtitle
                 newmenu.Tag = curxml
                 newmenu.IsCheckable = True
                 AddHandler newmenu.Click, AddressOf RadMenuItem_Click
                 pagemenu.Items.Add(newmenu)
 
-                currentTitle = outputbody
+                currentTitle = curtitle
                 currentPage = curxml
 
                 For i As Integer = 0 To pagemenu.Items.Count - 1
@@ -1181,7 +1181,7 @@ errhandler:
                 Next
 
                 Status1.Content = "Page Successfully Imported"
-                Populate(curxml, outputbody)
+                Populate(curxml, curtitle)
 
             End Using
 
