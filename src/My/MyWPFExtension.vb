@@ -136,26 +136,22 @@ Namespace My
                     Me.Dispose__Instance__(m_MainWindow)
                 End Set
             End Property
-            Public WebWindowInstance As ImageViewer
-            ''' <summary>
-            ''' The property name differs from its field and type, so My.Windows.WebWindow returns
-            ''' the ImageViewer window.
-            ''' </summary>
-            Public Property WebWindow() As ImageViewer
+            Public m_ImageViewer As ImageViewer
+            Public Property ImageViewer() As ImageViewer
                 <Global.System.Diagnostics.DebuggerNonUserCode()> _
                 Get
-                    WebWindowInstance = Create__Instance__(WebWindowInstance)
-                    Return WebWindowInstance
+                    m_ImageViewer = Create__Instance__(m_ImageViewer)
+                    Return m_ImageViewer
                 End Get
                 <Global.System.Diagnostics.DebuggerNonUserCode()> _
                 Set(value As ImageViewer)
-                    If Object.ReferenceEquals(value, WebWindowInstance) Then
+                    If Object.ReferenceEquals(value, m_ImageViewer) Then
                         Return
                     End If
                     If value IsNot Nothing Then
                         Throw New Global.System.ArgumentException("Property can only be set to Nothing")
                     End If
-                    Me.Dispose__Instance__(WebWindowInstance)
+                    Me.Dispose__Instance__(m_ImageViewer)
                 End Set
             End Property
 
